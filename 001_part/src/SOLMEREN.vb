@@ -346,7 +346,7 @@ Public Class SOLMEREN
     Public Sub New()
 
         Try
-            Deploy_Share = Get_Ini("SOLMEREN-DP", "DeployShare", "", Server.MapPath("~") & "setup.ini")
+            Deploy_Share = Get_Ini("SOLMEREN-DP", "DeployShare", "", Server.MapPath("~") & "Setup.Ini")
 
             If SQL_Connection.State <> ConnectionState.Open Then
                 Log("SQL", "", "", "SQL Connection String, Setting ")
@@ -548,7 +548,7 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
         SQL_DB = Get_Ini("Deploy-Product-Information", "SQL_DB", "SOLMEREN-Deploy", Get_System_Ini())
         SQL_UserName = Get_Ini("Deploy-Product-Information", "SQL_UserName", "SOLMEREN-Deploy", Get_System_Ini())
         SQL_Password = Get_Ini("Deploy-Product-Information", "SQL_Password", "SOLMEREN-Deploy", Get_System_Ini())
-        DeCryped_SQL_Password = Crypto.Cipher.DecryptTripleDES(SQL_Password, "<SQL_PASSWORD_KEY>")
+        DeCryped_SQL_Password = Crypto.cTripleDES.DecryptTripleDES(SQL_Password, "<SQL_PASSWORD_KEY>")
         If DeCryped_SQL_Password = "0" Then
 
             S = ""

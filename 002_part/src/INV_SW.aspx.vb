@@ -78,7 +78,7 @@ Public Class INV_SW
             Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "DB Connection OK ")
             If IsNothing(Feature_Recs) = False And IsNothing(SW_Recs) = False Then
                 Dim System_ID As Integer
-                System_ID = DB_Do_System(True, SystemName)
+                System_ID = DB_Do_System(True, SystemName, Nothing)
                 Response.Write("System_ID: " + System_ID.ToString() + " " + vbCrLf)
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)

@@ -1,0 +1,3 @@
+<%@ Page AutoEventWireup="false" Inherits="CAREQ" %>
+<!DOCTYPE html>
+<html><head><title>CAREQ</title></head><body><form id="form1" runat="server"></form></body></html>

@@ -1,0 +1,3 @@
+<%@ Page AutoEventWireup="false" Inherits="GetPrivateProfileString" %>
+<!DOCTYPE html>
+<html><head><title>Get</title></head><body><form id="form1" runat="server"></form></body></html>
