@@ -21,7 +21,7 @@ start_mono() {
 }
 start_apache() {
     apache2 -f "$SOLMEREN_ROOT/server/apache.conf" "$@" -k start
-    for _ in $(seq 40); do curl -sk -o /dev/null https://127.0.0.1:4444/ && break; sleep 0.5; done
+    for _ in $(seq 60); do curl -sk -o /dev/null https://127.0.0.1:4444/Certificates.aspx && break; sleep 0.5; done
 }
 
 root_cer="site/Certificates/SOLMEREN-Deploy Root.Cer"
@@ -29,6 +29,7 @@ if [ ! -f "$root_cer" ]; then
     start_mono
     start_apache
     curl -sk -o /dev/null https://127.0.0.1:4444/Default.aspx
+    for _ in $(seq 120); do [ -f "$root_cer" ] && break; sleep 1; done
     bash server/stop.sh
 fi
 openssl x509 -inform DER -in "$root_cer" -out run/root.pem

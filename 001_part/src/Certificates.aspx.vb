@@ -44,7 +44,7 @@ Public Class Certificates
             New X509KeyUsageExtension(
                 X509KeyUsageFlags.KeyCertSign, True))
         rootReq.CertificateExtensions.Add(
-            New X509SubjectKeyIdentifierExtension(rootReq.PublicKey, True))
+            New X509SubjectKeyIdentifierExtension(rootReq.PublicKey, False))
         rootReq.CertificateExtensions.Add(
             New X509BasicConstraintsExtension(True, False, 0, True))
         RootCert = rootReq.CreateSelfSigned(
@@ -211,7 +211,7 @@ Public Class Certificates
                         ElseIf Server_Cert.ValidUntil < Now Then
                             Reason = "403.17 - Client certificate has expired"
                             Result = False
-                        ElseIf Not Server_Cert.Subject.Replace(" ", "").ToUpper.EndsWith("CN=" & SystemName.ToUpper) Then
+                        ElseIf Not Server_Cert.Subject.Replace(" ", "").ToUpper.EndsWith("CN=" & SystemName.ToUpper) And Not Server_Cert.Subject.Replace(" ", "").ToUpper.StartsWith("CN=" & SystemName.ToUpper & ",") Then
                             Reason = "403 - Client certificate no match for systemname"
                             Result = False
                         End If
