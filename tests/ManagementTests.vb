@@ -1,0 +1,44 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Security.Cryptography.X509Certificates
+Imports Xunit
+
+Public Class ManagementTests
+
+    Private Shared Function Certificates(Store As StoreName) As X509Certificate2()
+        Dim Machine As New X509Store(Store, StoreLocation.LocalMachine)
+        Machine.Open(OpenFlags.ReadOnly)
+        Try
+            Return Machine.Certificates.Cast(Of X509Certificate2).Where(Function(C) C.Issuer = "CN=SOLMEREN-Deploy Root").ToArray()
+        Finally
+            Machine.Close()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub Default_Shows_Connections_And_Setup_And_Keeps_One_Root_And_SSL_Certificate()
+        Server.Post("Get.aspx", Server.Identity("PC07"), "")
+
+        Dim Page As String = Net.WebUtility.HtmlDecode(Server.Get("Default.aspx"))
+
+        Assert.Contains("Get .Ini file request", Page)
+        Assert.Contains("[SOLMEREN-DP]", Page)
+        Assert.Contains("DeployShare=" & Server.Share, Page)
+        Assert.True(File.Exists(Path.Combine(Server.Site, "Certificates", "SOLMEREN-Deploy Root.Cer")))
+        Dim Root As X509Certificate2 = Server.RootCertificate()
+        Assert.True(Root.HasPrivateKey)
+        Assert.Contains(Certificates(StoreName.Root), Function(C) C.Thumbprint = Root.Thumbprint)
+        Dim SSL As X509Certificate2 = Assert.Single(Certificates(StoreName.My))
+        Assert.True(New Mono.Security.X509.X509Certificate(SSL.RawData).VerifySignature(CType(Root.PublicKey.Key, Security.Cryptography.RSA)))
+        Dim Names As String = SSL.Extensions("2.5.29.17").Format(False)
+        Assert.Contains("DNS Name=localhost", Names)
+        Assert.Contains("DNS Name=" & Environment.MachineName, Names)
+        Assert.Contains("DNS Name=solmeren-dp", Names)
+
+        Server.Get("Default.aspx")
+
+        Assert.Single(Certificates(StoreName.Root))
+        Assert.Single(Certificates(StoreName.My))
+    End Sub
+
+End Class
