@@ -8,6 +8,7 @@ export SOLMEREN_RUN=$SOLMEREN_ROOT/run
 cd "$SOLMEREN_ROOT"
 mkdir -p run
 dotnet build site/SOLMEREN.vbproj -nologo -v quiet -clp:ErrorsOnly
+dotnet build stubs/SqlServer/SqlServer.vbproj -nologo -v quiet -clp:ErrorsOnly
 [ -f site/Setup.Ini ] || printf '[SOLMEREN-DP]\r\nDeployShare=%s\r\n' "$SOLMEREN_ROOT/deploy" > site/Setup.Ini
 [ -f run/server.key ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=localhost" \
     -addext "subjectAltName=IP:127.0.0.1,DNS:localhost" -keyout run/server.key -out run/server.crt 2>/dev/null
@@ -23,6 +24,12 @@ start_apache() {
     apache2 -f "$SOLMEREN_ROOT/server/apache.conf" "$@" -k start
     for _ in $(seq 60); do curl -sk -o /dev/null https://127.0.0.1:4444/Certificates.aspx && break; sleep 0.5; done
 }
+
+# The SQL Server stand-in, with the login that deploy/Schedule/System.ini names (its password encrypted there).
+setsid mono stubs/SqlServer/bin/SqlServer.exe --port 1433 --database SOLMEREN-Deploy --file run/SOLMEREN-Deploy.sqlite \
+    --schema database/schema.sql --user "${SOLMEREN_SQL_USER:-SOLMEREN-Deploy}" --password "${SOLMEREN_SQL_PASSWORD:-Deploy-Inventory-1}" \
+    > run/sqlserver.log 2>&1 < /dev/null & echo $! > run/sqlserver.pid
+for _ in $(seq 40); do grep -q listening run/sqlserver.log && break; sleep 0.5; done
 
 root_cer="site/Certificates/SOLMEREN-Deploy Root.Cer"
 if [ ! -f "$root_cer" ]; then

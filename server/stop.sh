@@ -7,5 +7,5 @@ if [ -f run/apache.pid ]; then
     apache2 -f "$SOLMEREN_ROOT/server/apache.conf" -k stop
     for _ in $(seq 40); do curl -sk -o /dev/null https://127.0.0.1:4444/Certificates.aspx || break; sleep 0.5; done
 fi
-for f in run/mod-mono.pid; do [ -f "$f" ] && kill -- -"$(cat "$f")" 2>/dev/null; rm -f "$f"; done
+for f in run/mod-mono.pid run/sqlserver.pid; do [ -f "$f" ] && kill -- -"$(cat "$f")" 2>/dev/null; rm -f "$f"; done
 exit 0
