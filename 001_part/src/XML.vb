@@ -66,7 +66,7 @@ Public Class XML
     ''' Restores the top-level text fields of a system record, then every element of each hardware
     ''' array.
     ''' </summary>
-    Public Shared Sub XML_Decode_HW(HW As SOLMEREN.System_Rec_Type)
+    Public Shared Sub XML_Decode_HW(ByRef HW As SOLMEREN.System_Rec_Type)
         Dim X As Integer = 0
 
         XML_Decode_String(HW.ChassisType)

@@ -87,6 +87,8 @@ Partial Public Class INV_WSUS
                 Dim system_id As Integer = DB_Do_System(True, SystemName, Nothing) ' Get system ID. and create system if not exists.
                 Response.Write("DP_WU System_ID: " & system_id.ToString & vbCrLf)
                 Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "DP_WU System_ID: " & system_id.ToString)
+                DB_DO_Delete_Systems_WU(system_id)
+                DB_DO_Delete_WU_History(system_id)
                 For Each WU_X As WU_Structure_Type In XML_WU
                     ' Entries without Update_ID are skipped before DB_DO_WU, so they never reach
                     ' the database.
