@@ -3,7 +3,10 @@
 # Tests that post to the pages need the server started first (bash server/start.sh).
 set -uo pipefail
 cd "$(dirname "$0")/.."
-dotnet build tests/Tests.vbproj -nologo -v quiet -clp:ErrorsOnly || exit 1
+# The site is built on its own first, as the start command builds it, so that a running server's
+# bin/ is left as it is when nothing changed.
+dotnet build site/SOLMEREN.vbproj -nologo -v quiet -clp:ErrorsOnly || exit 1
+dotnet build tests/Tests.vbproj -nologo -v quiet -clp:ErrorsOnly -p:BuildProjectReferences=false || exit 1
 export MONO_IOMAP=all
 mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Tests.dll -noshadow "$@" | tee /tmp/solmeren-tests.out
 rc=${PIPESTATUS[0]}
