@@ -25,12 +25,6 @@ start_apache() {
     for _ in $(seq 60); do curl -sk -o /dev/null https://127.0.0.1:4444/Certificates.aspx && break; sleep 0.5; done
 }
 
-# The SQL Server stand-in, with the login that deploy/Schedule/System.ini names (its password encrypted there).
-setsid mono stubs/SqlServer/bin/SqlServer.exe --port 1433 --database SOLMEREN-Deploy --file run/SOLMEREN-Deploy.sqlite \
-    --schema database/schema.sql --user "${SOLMEREN_SQL_USER:-SOLMEREN-Deploy}" --password "${SOLMEREN_SQL_PASSWORD:-Deploy-Inventory-1}" \
-    > run/sqlserver.log 2>&1 < /dev/null & echo $! > run/sqlserver.pid
-for _ in $(seq 40); do grep -q listening run/sqlserver.log && break; sleep 0.5; done
-
 root_cer="site/Certificates/SOLMEREN-Deploy Root.Cer"
 if [ ! -f "$root_cer" ]; then
     start_mono
@@ -40,6 +34,12 @@ if [ ! -f "$root_cer" ]; then
     bash server/stop.sh
 fi
 openssl x509 -inform DER -in "$root_cer" -out run/root.pem
+# The SQL Server stand-in, with the login that deploy/Schedule/System.ini names (its password encrypted there).
+setsid mono stubs/SqlServer/bin/SqlServer.exe --port 1433 --database SOLMEREN-Deploy --file run/SOLMEREN-Deploy.sqlite \
+    --schema database/schema.sql --user "${SOLMEREN_SQL_USER:-SOLMEREN-Deploy}" --password "${SOLMEREN_SQL_PASSWORD:-Deploy-Inventory-1}" \
+    > run/sqlserver.log 2>&1 < /dev/null & echo $! > run/sqlserver.pid
+for _ in $(seq 40); do grep -q listening run/sqlserver.log && break; sleep 0.5; done
+
 start_mono
 start_apache -D CLIENTCERT
 echo "SOLMEREN server on https://127.0.0.1:4444/"
