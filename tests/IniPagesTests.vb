@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
 Imports Xunit
 
 Public Class IniPagesTests
@@ -42,7 +44,7 @@ Public Class IniPagesTests
     End Sub
 
     <Fact>
-    Public Sub Pages_Refuse_Other_Systems_Missing_Certificates_Paths_Outside_And_Missing_Fields()
+    Public Sub Pages_Refuse_Other_Systems_Missing_Or_Forged_Certificates_Paths_Outside_And_Missing_Fields()
         Directory.CreateDirectory(Path.Combine(Server.Share, "Status", "PC05"))
         Dim Other As String = Path.Combine(Server.Share, "Status", "PC05", "User_Other.ini")
 
@@ -53,6 +55,12 @@ Public Class IniPagesTests
         Assert.Equal("405 Not Allowed", Server.Post("WritePrivateProfileString.aspx", Fields("PC05", "IniFileName", "\Status\PC05\User_Other.ini", "AppName", "a", "KeyName", "b", "TheValue", "c"), ""))
         Assert.False(File.Exists(Other))
         Assert.Equal("405 Not allowed", Server.Post("LatestNewsUTC.aspx", Server.Identity("PC05"), Server.ClientCertificate("PC03")))
+        Dim Forged As X509Certificate2
+        SyncLock GetType(Certificates)
+            Forged = Certificates.Client_Cert_Create(Certificates.Root_Cert_Create(), "CN=PC03,DC=corp,DC=local", False)
+        End SyncLock
+        ' A certificate whose issuer has the root's name but another key does not get past the TLS handshake.
+        Assert.Equal("", Server.Post("LatestNewsUTC.aspx", Server.Identity("PC03"), Server.WritePem("Forged", Forged, CType(Forged.PrivateKey, RSA))))
         Assert.Equal("", Server.Post("LatestNewsUTC.aspx", New Dictionary(Of String, String) From {{"SystemName", "PC03"}, {"UserName", "SYSTEM"}}, Server.ClientCertificate("PC03")))
     End Sub
 

@@ -21,11 +21,13 @@ Public Module Server
 
     ''' <summary>Issues (once per name) a client certificate and returns curl's --cert/--key arguments.</summary>
     Public Function ClientCertificate(SystemName As String) As String
-        If Not Issued.ContainsKey(SystemName) Then
-            Dim Cert As X509Certificate2 = Certificates.Client_Cert_Create(RootCertificate(), "CN=" & SystemName & ",DC=corp,DC=local", False)
-            Issued(SystemName) = WritePem(SystemName, Cert, CType(Cert.PrivateKey, RSA))
-        End If
-        Return Issued(SystemName)
+        SyncLock GetType(Certificates) ' certificates are made one at a time
+            If Not Issued.ContainsKey(SystemName) Then
+                Dim Cert As X509Certificate2 = Certificates.Client_Cert_Create(RootCertificate(), "CN=" & SystemName & ",DC=corp,DC=local", False)
+                Issued(SystemName) = WritePem(SystemName, Cert, CType(Cert.PrivateKey, RSA))
+            End If
+            Return Issued(SystemName)
+        End SyncLock
     End Function
 
     Public Function WritePem(Name As String, Cert As X509Certificate2, Key As RSA) As String
