@@ -15,7 +15,10 @@ Public Class EnrolmentTests
     <Fact>
     Public Sub Issued_Certificate_Chains_To_The_Root_Opens_With_Its_Password_And_Is_Stored_Once()
         Dim Root As X509Certificate2 = Server.RootCertificate()
-        Dim Cert As X509Certificate2 = Certificates.Client_Cert_Create(Root, "CN=PC08,DC=corp,DC=local", False)
+        Dim Cert As X509Certificate2
+        SyncLock GetType(Certificates)
+            Cert = Certificates.Client_Cert_Create(Root, "CN=PC08,DC=corp,DC=local", False)
+        End SyncLock
 
         Assert.Equal("CN=SOLMEREN-Deploy Root", Cert.Issuer)
         Assert.Equal("CN=PC08, DC=corp, DC=local", Cert.Subject)
