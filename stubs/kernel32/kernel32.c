@@ -44,6 +44,11 @@ static int read_lines(const char *file, char **lines) {
     return n;
 }
 
+static int is_blank(const char *s) {
+    while (isspace((unsigned char)*s)) s++;
+    return *s == 0;
+}
+
 static void free_lines(char **lines, int n) {
     for (int i = 0; i < n; i++) free(lines[i]);
 }
@@ -136,7 +141,7 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *str
     free(path);
     if (!f) { free_lines(lines, n); return 0; }
     int last = end; /* where a new key goes: after the section's last non-empty line */
-    if (start >= 0) while (last > start + 1 && trim(lines[last - 1])[0] == 0) last--;
+    if (start >= 0) while (last > start + 1 && is_blank(lines[last - 1])) last--;
     for (int i = 0; i < n; i++) {
         if (start >= 0 && !key && i >= start && i < end) continue; /* section deleted */
         if (i == at) {
