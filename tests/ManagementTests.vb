@@ -18,10 +18,19 @@ Public Class ManagementTests
     <Fact>
     Public Sub Default_Shows_Connections_And_Setup_And_Keeps_One_Root_And_SSL_Certificate()
         Server.Post("Get.aspx", Server.Identity("PC07"), "")
+        Threading.Thread.Sleep(1100)
+        Server.Post("LatestNewsUTC.aspx", Server.Identity("PC17"), Server.ClientCertificate("PC17"))
 
         Dim Page As String = Net.WebUtility.HtmlDecode(Server.Get("Default.aspx"))
 
-        Assert.Contains("Get .Ini file request", Page)
+        ' One entry a line, newest first: this run's status request stands before its older .Ini request.
+        Dim Status As String = Text.RegularExpressions.Regex.Match(Page, "<textarea[^>]*Status_TextBox[^>]*>([^<]*)</textarea>").Groups(1).Value
+        Dim Entries As String() = Status.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim Newer As Integer = Array.FindIndex(Entries, Function(L) L.Contains("CN=PC17") AndAlso L.EndsWith("-   Status time request"))
+        Assert.InRange(Newer, 0, Entries.Length - 1)
+        Assert.Contains(Entries.Skip(Newer + 1), Function(L) L.EndsWith("-   Get .Ini file request"))
+        Dim Times As String() = Entries.Select(Function(L) L.Substring(0, 19)).ToArray()
+        Assert.Equal(Times.OrderByDescending(Function(T) T, StringComparer.Ordinal), Times)
         Assert.Contains("[SOLMEREN-DP]", Page)
         Assert.Contains("DeployShare=" & Server.Share, Page)
         Assert.True(File.Exists(Path.Combine(Server.Site, "Certificates", "SOLMEREN-Deploy Root.Cer")))
@@ -34,6 +43,7 @@ Public Class ManagementTests
         Assert.Contains("DNS Name=localhost", Names)
         Assert.Contains("DNS Name=" & Environment.MachineName, Names)
         Assert.Contains("DNS Name=solmeren-dp", Names)
+        Assert.DoesNotContain("(none)", SSL.Subject & Names)
 
         Server.Get("Default.aspx")
 

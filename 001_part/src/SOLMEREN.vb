@@ -399,6 +399,7 @@ Public Class SOLMEREN
         Dim LogFile As StreamWriter
         Try
             LogFile = New StreamWriter(Server.MapPath(FileName), True)
+            LogFile.NewLine = vbCrLf
             LogFile.WriteLine(Now().ToString("yyyy-MM-dd HH:mm:ss") & " " & From.PadLeft(20, " ") & " " & Cert.PadLeft(45, " ") & "   -   " & Text)
             LogFile.Flush()
             LogFile.Close()
