@@ -2,7 +2,7 @@
 ' GetObject("LDAP://rootDSE"): Mono cannot bind that moniker. This module's GetObject, in the
 ' project's global namespace, is found before Microsoft.VisualBasic's. The object it answers
 ' gives defaultNamingContext for this machine's domain: the Web.config setting ADDomain, else the
-' machine's DNS domain, else "localdomain".
+' machine's DNS domain, else (none set, which Linux answers as "(none)") "localdomain".
 Imports System.Configuration
 Imports System.Net.NetworkInformation
 
@@ -20,7 +20,7 @@ Public Module RootDSE
             If Name <> "defaultNamingContext" Then Throw New ArgumentException("No such attribute in rootDSE: " & Name)
             Dim Domain As String = ConfigurationManager.AppSettings("ADDomain")
             If String.IsNullOrEmpty(Domain) Then Domain = IPGlobalProperties.GetIPGlobalProperties().DomainName
-            If String.IsNullOrEmpty(Domain) Then Domain = "localdomain"
+            If String.IsNullOrEmpty(Domain) OrElse Domain = "(none)" Then Domain = "localdomain"
             Return "DC=" & String.Join(",DC=", Domain.Split("."c))
         End Function
     End Class
