@@ -33,7 +33,7 @@ Namespace System.Security.Cryptography.X509Certificates
                 RNG.GetBytes(SerialNumber)
             End Using
             SerialNumber(0) = CByte(SerialNumber(0) And &H7F)
-            Return Build(Subject, Key, notBefore, notAfter, SerialNumber).CopyWithPrivateKey(Key)
+            Return CertificateKeys.CopyWithPrivateKey(Build(Subject, Key, notBefore, notAfter, SerialNumber), Key)
         End Function
 
         Public Function Create(issuerCertificate As X509Certificate2, notBefore As DateTimeOffset, notAfter As DateTimeOffset, serialNumber As Byte()) As X509Certificate2
