@@ -27,6 +27,11 @@ start_apache() {
 
 root_cer="site/Certificates/SOLMEREN-Deploy Root.Cer"
 if [ ! -f "$root_cer" ]; then
+    # A root CA or SSL certificate that another checkout left in Mono's machine stores would stop
+    # the management page from making this checkout's own.
+    for f in /usr/share/.mono/certs/Trust/*.cer /usr/share/.mono/certs/My/*.cer; do
+        if grep -q "SOLMEREN-Deploy Root" "$f" 2>/dev/null; then rm -f "$f"; fi
+    done
     start_mono
     start_apache
     curl -sk -o /dev/null https://127.0.0.1:4444/Default.aspx
