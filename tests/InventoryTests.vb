@@ -64,6 +64,12 @@ Public Class InventoryTests
         Assert.Single(Inventory.Query("SELECT Manufacturers_ID FROM Manufacturers WHERE Manufacturer_Name = 'GenuineIntel'"))
         Assert.Single(Inventory.SystemRows("HW01", "HW_BIOS"))
         Assert.Single(Inventory.SystemRows("HW01", "LogicalDisks"))
+
+        ' A client that has no description asks for the stored one, which a new system lacks.
+        Dim NewSystem As String = "HW" & Now.ToString("MMddHHmmss")
+        Rec.AD_Description = "MISSING"
+        Assert.Contains("DP_HW OK SystemName: " & NewSystem, Inventory.PostXml("inv_HW.aspx", NewSystem, "XML_HW", Rec))
+        Assert.Single(Inventory.SystemRows(NewSystem, "HW_BIOS"))
     End Sub
 
     <Fact>

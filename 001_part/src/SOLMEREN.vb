@@ -414,7 +414,7 @@ Public Class SOLMEREN
                 End If
             Next
         Catch ex As Exception
-            MsgBox(ex.Message) '0254
+            Console.WriteLine(ex.Message) '0254
         End Try
     End Sub
     Public Function Get_System_Ini() As String
@@ -591,6 +591,7 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
 
         Catch ex As Exception
             The_Result.Add(ex.Message)
+            If SQL_DataReader IsNot Nothing Then SQL_DataReader.Close()
         End Try
         SQL_Transaction.Commit()
         SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)  '0319
@@ -614,6 +615,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Systems_ID = DB_Do_System(True, SystemName, Nothing)
 
         Try
+            SQL_Command.Transaction = SQL_Transaction
             SQL_Command.CommandText = "Select Certificates_ID FROM [Certificates] WHERE Serial='" & SQL_Escape(Serial) & "'"
             SQL_DataReader = SQL_Command.ExecuteReader()
             While SQL_DataReader.Read
@@ -962,7 +964,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         'date conversion
         Dim myDate As Date
         Dim mydateFormat As String
-        mydateFormat = "yyyymmdd"
+        mydateFormat = "yyyyMMdd"
         If Date.TryParseExact(SW.InstallDate, mydateFormat, New System.Globalization.CultureInfo("en-US"),
             System.Globalization.DateTimeStyles.None,
             myDate) = False Then
@@ -1019,7 +1021,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         'date conversion
         Dim myDate As Date
         Dim mydateFormat As String
-        mydateFormat = "yyyymmdd"
+        mydateFormat = "yyyyMMdd"
         If Date.TryParseExact(SW.InstallDate, mydateFormat, New System.Globalization.CultureInfo("en-US"),
             System.Globalization.DateTimeStyles.None,
             myDate) = False Then
@@ -1104,7 +1106,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
             SQL_Command.CommandText = "SELECT AD_Description FROM [Systems] WHERE SystemName='" & SQL_Escape(SystemName) & "'"
             SQL_DataReader = SQL_Command.ExecuteReader()
             While SQL_DataReader.Read
-                AD_Description = CStr(SQL_DataReader(0))
+                If Not IsDBNull(SQL_DataReader(0)) Then AD_Description = CStr(SQL_DataReader(0))
             End While
             SQL_DataReader.Close()
         Catch ex As Exception
@@ -1428,7 +1430,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         For Each SQL_Rec In VideoAdapters
             SQL.Add("INSERT INTO Manufacturers(Manufacturer_NAME) VALUES ('" & SQL_Escape(SQL_Rec.Manufacturer) & "')")
 
-            mydateFormat = "yyyymmdd"
+            mydateFormat = "yyyyMMdd"
             If Date.TryParseExact(SQL_Rec.DriverDate, mydateFormat, New System.Globalization.CultureInfo("en-US"),
                 System.Globalization.DateTimeStyles.None,
                 myDate) = False Then
@@ -1817,7 +1819,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
             Dim myDate As Date
             Dim mydateFormat As String
 
-            mydateFormat = "yyyymmdd"
+            mydateFormat = "yyyyMMdd"
 
             If Date.TryParseExact(WU.Deadline, mydateFormat,
                                   New System.Globalization.CultureInfo("en-US"),
