@@ -71,7 +71,7 @@ Public Class CERTREQ
                 Log("Errors", Request.UserHostAddress, "", "403 - Secure connection required " + SystemName)
                 Exit Sub
             End If
-            If Not Request.LogonUserIdentity.Name.ToUpper().Contains(DomainName.ToUpper() + "\" + SystemName.ToUpper()) And
+            If Not Request.LogonUserIdentity.Name.ToUpper().TrimEnd("$"c) = DomainName.ToUpper() + "\" + SystemName.ToUpper() And
                 Not (Request.IsLocal And SystemName.ToUpper() = Environment.MachineName.ToUpper()) Then
                 Response.Write("403 - Requested SystemName do not match your identity: " + Request.LogonUserIdentity.Name + " <> " + SystemName)
                 Response.Flush()
@@ -80,7 +80,7 @@ Public Class CERTREQ
                 Log("Errors", Request.UserHostAddress, "", "403 - Requested SystemName do not match your identity: " + Request.LogonUserIdentity.Name + " <> " + SystemName)
                 Exit Sub
             End If
-            If DomainName.Trim() = "" Or SystemName.Trim() = "" Or PassWord.Trim() = "" Then
+            If DomainName.Trim() = "" Or SystemName.Trim() = "" Or PassWord.Trim() = "" Or Not X500MachineName.Replace(" ", "").ToUpper().StartsWith("CN=" + SystemName.ToUpper() + ",") Then
                 Response.Write("403 - Requested SystemName do not match your identity: " + Request.LogonUserIdentity.Name + " <> " + SystemName)
                 Response.Flush()
                 Response.SuppressContent = True
@@ -99,7 +99,7 @@ Public Class CERTREQ
                 End If
             Next
             store.Close()
-            If CA_Root_Created = False And Not File.Exists("~/Certificates/SOLMEREN-Deploy Root.Pfx") And Not File.Exists("~/Certificates/SOLMEREN-Deploy Root.Cer") Then
+            If CA_Root_Created = False And Not File.Exists(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Pfx")) And Not File.Exists(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Cer")) Then
                 ' 20210514: Changed for multiple logon attempts (only one succeds, due to missing root cert...)
                 ' see Root_Cert_Create()
                 ' https://www.youtube.com/watch?v=67pJAbn3fvU

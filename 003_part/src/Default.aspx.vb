@@ -57,7 +57,7 @@ Public Class _Default
         ssl_Store.Close()
 
         'CA: if the certificate hasn't been found, try to create a new CA and export to client
-        If root_Exist = False And File.Exists("~/Certificates/SOLMEREN-Deploy Root.Pfx") = False And File.Exists("~/Certificates/SOLMEREN-Deploy Root.Cer") = False Then
+        If root_Exist = False And File.Exists(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Pfx")) = False And File.Exists(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Cer")) = False Then
             Log("Certificate", Me.Request.UserHostAddress, "", "Creating CA Root certificate")
             root_Cert = Certificates.Root_Cert_Create()
             Dim byteCa As Byte() = root_Cert.Export(X509ContentType.Pfx, "<root-pfx-password>")
