@@ -68,10 +68,10 @@ Partial Public Class CAREQ
                 Exit Sub
             End If
 
-            ' The match is case-insensitive and uses Contains, so a machine account such as
+            ' The match is case-insensitive and ignores a trailing "$", so a machine account such as
             ' "CORP\PC01$" matches "CORP" and "PC01". A local request naming this server itself is
             ' also accepted.
-            If Not Request.LogonUserIdentity.Name.ToUpper().Contains(aDomainName.ToUpper() + "\" + aSystemName.ToUpper) _
+            If Not Request.LogonUserIdentity.Name.ToUpper().TrimEnd("$"c) = aDomainName.ToUpper() + "\" + aSystemName.ToUpper _
                 And Not (Request.IsLocal And aSystemName.ToUpper = System.Environment.MachineName.ToUpper) Then
                 Response.Write("403 - Requested SystemName do not match your identity: " & Request.LogonUserIdentity.Name & " <> " & aSystemName)
                 Response.Flush()

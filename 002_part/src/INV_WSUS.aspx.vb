@@ -98,9 +98,7 @@ Partial Public Class INV_WSUS
                     End If
 
                     ' This runs before the link and history calls, which take CInt(WU_X.WU_ID).
-                    DB_DO_WU(WU_X) ' Create WU if not exists.
-
-                    If DB_DO_Systems_WU(system_id, CInt(WU_X.WU_ID), WU_X) = True Then
+                    If DB_DO_WU(WU_X) = True Then ' Create WU if not exists.
                         Response.Write("DP_WU OK: " & WU_X.KBArticleIDs & " " & WU_X.Description)
                     Else
                         Response.Write("DP_WU Fail: " & WU_X.KBArticleIDs & " " & WU_X.Description)

@@ -113,13 +113,13 @@ Partial Public Class WritePrivateProfileString
 
     ''' <summary>
     ''' Returns True only when the fully resolved path starts with the resolved Status folder plus
-    ''' SystemName, compared without case. Any exception while resolving, such as an empty or
-    ''' malformed name, gives False. Example: "\Status\PC1\..\PC2\a.ini" resolves under PC2 and is
-    ''' refused for PC1.
+    ''' SystemName and a separator, compared without case. Any exception while resolving, such as an
+    ''' empty or malformed name, gives False. Example: "\Status\PC1\..\PC2\a.ini" resolves under PC2
+    ''' and is refused for PC1.
     ''' </summary>
     Private Function IsInStatusFolder(ByVal FileName As String, ByVal SystemName As String) As Boolean
         Try
-            Dim StatusPrefix As String = Path.GetFullPath(Deploy_Share & "\Status\") & SystemName
+            Dim StatusPrefix As String = Path.GetFullPath(Deploy_Share & "\Status\") & SystemName & Path.DirectorySeparatorChar
             Return Path.GetFullPath(FileName).StartsWith(StatusPrefix, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False

@@ -64,7 +64,7 @@ Public Class INV_HW
 
         If DB_OK Then
             Log("inv_hw", Request.UserHostAddress, Request.ClientCertificate.Subject, "DB Connection OK ")
-            If IsNothing(Rec) = False Then
+            If XMLMSG <> "" Then
                 Dim System_ID As Integer = DB_Do_System(True, P_SystemName, Nothing)
                 Response.Write("DP_HW OK System_ID: " & System_ID.ToString & vbCrLf)
                 If DB_Do_System(False, P_SystemName, Rec) Then
@@ -92,7 +92,7 @@ Public Class INV_HW
                 Dim SubSQL As String
                 For Each SQL In DB_do(cmds)
                     For Each SubSQL In SQL.Split(vbCrLf)
-                        If SQL.Contains("Violation of UNIQUE KEY constraint 'Unique_Manufacturer'") Then
+                        If SubSQL.Contains("Violation of UNIQUE KEY constraint 'Unique_Manufacturer'") Then
 
                             Continue For
 
