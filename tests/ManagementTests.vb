@@ -51,4 +51,34 @@ Public Class ManagementTests
         Assert.Single(Certificates(StoreName.My))
     End Sub
 
+    <Fact>
+    Public Sub Root_Key_Is_Not_Served_And_Root_Files_Stay_When_The_Root_Is_Missing_From_The_Store()
+        Dim Files As String = Path.Combine(Server.Site, "Certificates", "SOLMEREN-Deploy Root.")
+        Dim Pfx As Byte() = File.ReadAllBytes(Files & "Pfx"), Cer As Byte() = File.ReadAllBytes(Files & "Cer")
+        Assert.Contains("Error 403", Server.Get("Certificates/SOLMEREN-Deploy%20Root.Pfx"))
+
+        Dim Machine As New X509Store(StoreName.Root, StoreLocation.LocalMachine)
+        Machine.Open(OpenFlags.ReadWrite)
+        Try
+            Machine.Remove(New X509Certificate2(Cer))
+            Server.Get("Default.aspx")
+        Finally
+            Machine.Add(New X509Certificate2(Cer))
+            Machine.Close()
+        End Try
+        Assert.Equal(Pfx, File.ReadAllBytes(Files & "Pfx"))
+        Assert.Equal(Cer, File.ReadAllBytes(Files & "Cer"))
+    End Sub
+
+    <Fact>
+    Public Sub Pages_Answer_When_The_Log_Folder_Is_Missing()
+        Dim Logs As String = Path.Combine(Server.Site, "log")
+        Directory.Move(Logs, Logs & ".moved")
+        Try
+            Assert.True(Text.RegularExpressions.Regex.IsMatch(Server.Post("LatestNewsUTC.aspx", Server.Identity("PC17"), Server.ClientCertificate("PC17")), "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$"))
+        Finally
+            Directory.Move(Logs & ".moved", Logs)
+        End Try
+    End Sub
+
 End Class
