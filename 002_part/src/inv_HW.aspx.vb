@@ -67,7 +67,7 @@ Public Class INV_HW
             If XMLMSG <> "" Then
                 Dim System_ID As Integer = DB_Do_System(True, P_SystemName, Nothing)
                 Response.Write("DP_HW OK System_ID: " & System_ID.ToString & vbCrLf)
-                If DB_Do_System(False, P_SystemName, Rec) Then
+                If DB_Do_System(False, P_SystemName, Rec) > 0 Then
                     Response.Write("DP_HW OK SystemName: " & P_SystemName & " " & vbCrLf)
                     Log("inv_hw", Request.UserHostAddress, Request.ClientCertificate.Subject, "DP_HW OK SystemName: " & P_SystemName & " " & vbCrLf)
                 End If
