@@ -430,18 +430,18 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
         ' return Value of Key if found else return Default
         Dim sTmp As String
         Dim lRtn As Integer
-        Dim lSize As String
-        Dim iPlace As Integer = 0
+        Dim sBuffer As String
+        Dim iSize As Integer = 0
 
         Do
-            iPlace = iPlace + 4096
-            lSize = Space(iPlace)          '  allocate some room
-            iPlace = Len(lSize)            '  Get amount of space actually allocated
-            lRtn = GetPrivateProfileString(sSection, sKeyName, sDefValue, lSize, iPlace, sInifile) '0229-1
-            If iPlace + 2 > lRtn Or lRtn = 0 Then Exit Do
+            iSize = iSize + 4096
+            sBuffer = Space(iSize)          '  allocate some room
+            iSize = Len(sBuffer)            '  Get amount of space actually allocated
+            lRtn = GetPrivateProfileString(sSection, sKeyName, sDefValue, sBuffer, iSize, sInifile) '0229-1
+            If iSize + 2 > lRtn Or lRtn = 0 Then Exit Do
         Loop
         If lRtn > 0 Then
-            sTmp = Left(lSize, lRtn)
+            sTmp = Left(sBuffer, lRtn)
         Else
             sTmp = ""
         End If
@@ -459,26 +459,26 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
         ' input sInifile - Name of the ini file
         ' return Number of keys found
         Dim lRtn As Integer
-        Dim lSize As String
-        Dim iPlace As Integer = 0
+        Dim sBuffer As String
+        Dim iSize As Integer = 0
 
         Keys.Clear()
         Dim Tmp As String
         Dim Index As Integer
         Dim Keys_Count As Integer
         Do
-            iPlace = iPlace + 4096
-            lSize = Space(iPlace)          '  allocate some room
-            iPlace = Len(lSize)            '  Get amount of space actually allocated
-            lRtn = GetPrivateProfileString(sSection, vbNullString, sDefValue, lSize, iPlace, sInifile)
-            If lRtn + 2 < iPlace Or lRtn = 0 Then Exit Do
+            iSize = iSize + 4096
+            sBuffer = Space(iSize)          '  allocate some room
+            iSize = Len(sBuffer)            '  Get amount of space actually allocated
+            lRtn = GetPrivateProfileString(sSection, vbNullString, sDefValue, sBuffer, iSize, sInifile)
+            If lRtn + 2 < iSize Or lRtn = 0 Then Exit Do
         Loop
         If lRtn > 0 Then
             Tmp = ""
             Keys_Count = 0
             For Index = 0 To lRtn
-                If lSize.Chars(Index) <> vbNullChar Then
-                    Tmp = Tmp & lSize.Chars(Index)
+                If sBuffer.Chars(Index) <> vbNullChar Then
+                    Tmp = Tmp & sBuffer.Chars(Index)
                 Else
                     If Index < lRtn Then
                         Keys.Add(Tmp)
@@ -491,35 +491,30 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
         Else
             Get_Ini_Keys = 0
         End If
-        lRtn = 0
-        iPlace = 0
-        lSize = Nothing
-        Tmp = Nothing
-        Keys_Count = 0
     End Function
 
     Function Get_Ini_Sections(ByRef Sections As System.Collections.Specialized.StringCollection, ByVal sInifile As String) As Integer
         Dim lRtn As Integer
-        Dim lSize As String
-        Dim iPlace As Integer = 0
+        Dim sBuffer As String
+        Dim iSize As Integer = 0
 
         Sections.Clear()
         Dim Tmp As String
         Dim Index As Integer
         Dim Section_Count As Integer
         Do
-            iPlace = iPlace + 4096
-            lSize = Space(iPlace) '  allocate some room
-            iPlace = Len(lSize) '  Get amount of space actually allocated
-            lRtn = GetPrivateProfileString(vbNullString, vbNullString, vbNullString, lSize, iPlace, sInifile)
-            If lRtn + 2 < iPlace Or lRtn = 0 Then Exit Do
+            iSize = iSize + 4096
+            sBuffer = Space(iSize) '  allocate some room
+            iSize = Len(sBuffer) '  Get amount of space actually allocated
+            lRtn = GetPrivateProfileString(vbNullString, vbNullString, vbNullString, sBuffer, iSize, sInifile)
+            If lRtn + 2 < iSize Or lRtn = 0 Then Exit Do
         Loop
         If lRtn > 0 Then
             Tmp = ""
             Section_Count = 0
             For Index = 0 To lRtn
-                If lSize.Chars(Index) <> vbNullChar Then
-                    Tmp = Tmp & lSize.Chars(Index)
+                If sBuffer.Chars(Index) <> vbNullChar Then
+                    Tmp = Tmp & sBuffer.Chars(Index)
                 Else
                     If Index < lRtn Then
                         Sections.Add(Tmp)
@@ -538,24 +533,19 @@ ByVal sDefValue As String, ByVal sInifile As String) As String
 
         Dim S As String
         Dim SQL_Instance, SQL_Password, SQL_DB, SQL_UserName As String
-        Dim DeCryped_SQL_Password As String
-
-        SQL_Instance = ""
-        SQL_DB = ""
-        SQL_UserName = ""
-        DeCryped_SQL_Password = ""
+        Dim Decrypted_SQL_Password As String
 
         SQL_Instance = Get_Ini("Deploy-Product-Information", "SQL_Instance", "localhost", Get_System_Ini())
         SQL_DB = Get_Ini("Deploy-Product-Information", "SQL_DB", "SOLMEREN-Deploy", Get_System_Ini())
         SQL_UserName = Get_Ini("Deploy-Product-Information", "SQL_UserName", "SOLMEREN-Deploy", Get_System_Ini())
         SQL_Password = Get_Ini("Deploy-Product-Information", "SQL_Password", "SOLMEREN-Deploy", Get_System_Ini())
-        DeCryped_SQL_Password = Crypto.cTripleDES.DecryptTripleDES(SQL_Password, "<SQL_PASSWORD_KEY>")
-        If DeCryped_SQL_Password = "0" Then
+        Decrypted_SQL_Password = Crypto.cTripleDES.DecryptTripleDES(SQL_Password, "<SQL_PASSWORD_KEY>")
+        If Decrypted_SQL_Password = "0" Then
 
             S = ""
         Else
 
-            S = "server=" & SQL_Instance & ";integrated security=no;User ID=" & SQL_UserName & ";Password=" & DeCryped_SQL_Password & ";database=" & SQL_DB
+            S = "server=" & SQL_Instance & ";integrated security=no;User ID=" & SQL_UserName & ";Password=" & Decrypted_SQL_Password & ";database=" & SQL_DB
 
         End If
         Return S
@@ -608,7 +598,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Dim SQL_DataReader As SqlDataReader
 
         Dim Systems_ID As Integer = -1
-        Dim Result As Integer = -1
         Dim RevokeString As String = "0"
         If Revoked = True Then RevokeString = "1"
 
@@ -663,7 +652,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim SQL As String = ""
         Dim Manufacturers_ID As Integer = -1
-        Dim Result As Integer = -1
         Dim SQL_DataReader As SqlDataReader
 
         'Add Manufacturer record
@@ -703,7 +691,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
             End Try
         End If
 
-        DB_DO_Manufacturer = Manufacturers_ID
         Return Manufacturers_ID
 
     End Function
@@ -711,7 +698,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim OperatingSystem_ID As Integer = -1
         Dim SQL_DataReader As SqlDataReader
-        Dim tmpstr As String = 0
+        Dim OperatingSystems_ID_Value As String = 0
 
         Try
             SQL_Command.Transaction = SQL_Transaction
@@ -720,10 +707,10 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
                     "' AND OSVersion='" & SQL_Escape(OSVersion) & "' AND OSReleaseID='" & SQL_Escape(OSReleaseID) & "'"
             SQL_DataReader = SQL_Command.ExecuteReader()
             While SQL_DataReader.Read
-                tmpstr = SQL_DataReader(0)
+                OperatingSystems_ID_Value = SQL_DataReader(0)
             End While
             SQL_DataReader.Close()
-            If tmpstr < 1 Then
+            If OperatingSystems_ID_Value < 1 Then
                 Dim insert_sql As String =
                                     "INSERT INTO OperatingSystems (OSName,ServicePack, OSArchitecture, OSVersion, OSReleaseID) VALUES ('" & SQL_Escape(OSName) &
                                     "','" & SQL_Escape(ServicePack) & "','" & SQL_Escape(OSArchitecture) & "','" & SQL_Escape(OSVersion) & "','" & SQL_Escape(OSReleaseID) & "')"
@@ -739,16 +726,15 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
                     "' AND OSVersion='" & SQL_Escape(OSVersion) & "' AND OSReleaseID='" & SQL_Escape(OSReleaseID) & "'"
                 SQL_DataReader = SQL_Command.ExecuteReader()
                 While SQL_DataReader.Read
-                    tmpstr = SQL_DataReader(0)
+                    OperatingSystems_ID_Value = SQL_DataReader(0)
                 End While
                 SQL_DataReader.Close()
             End If
-            OperatingSystem_ID = CInt(tmpstr)
+            OperatingSystem_ID = CInt(OperatingSystems_ID_Value)
         Catch ex As Exception
             Console.WriteLine("DB_DO_OperatingSystems: " & ex.Message)
             OperatingSystem_ID = -1
         End Try
-        DB_DO_OperatingSystem = OperatingSystem_ID
         Return OperatingSystem_ID
     End Function
 
@@ -767,9 +753,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
 
         Else
             'complete scan (and basic scan)
-            ManufacturerID_String = 0
             ManufacturerID_String = DB_DO_Manufacturer(System_Rec.Manufacturer_Name)
-            OperatingSystems_ID_String = 0
             OperatingSystems_ID_String = DB_DO_OperatingSystem(System_Rec.OperatingSystem, System_Rec.ServicePack, System_Rec.OSArchitecture, System_Rec.OSVersion, System_Rec.OSReleaseID)
             If System_Rec.AD_Description = "MISSING" Then
                 System_Rec.AD_Description = DB_Get_AD_Description(SystemName)
@@ -837,12 +821,12 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Return SW
     End Function
 
-    Public Function DB_Deatcivate_all_Software(ByVal System_ID As Integer) As Boolean
+    Public Function DB_Deactivate_All_Software(ByVal System_ID As Integer) As Boolean
 
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim SQL_DataReader As SqlDataReader
         Dim sSql As String
-        DB_Deatcivate_all_Software = True
+        DB_Deactivate_All_Software = True
         Try
             'Deactivate all WU and SW in Systems_Software
             sSql = "UPDATE Systems_Software SET Active='0' " &
@@ -867,8 +851,8 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
 
 
         Catch ex As Exception
-            Console.WriteLine("DB_Deatcivate_all_Software: " & ex.Message)
-            DB_Deatcivate_all_Software = False
+            Console.WriteLine("DB_Deactivate_All_Software: " & ex.Message)
+            DB_Deactivate_All_Software = False
         End Try
     End Function
 
@@ -1096,7 +1080,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
 
     Public Function DB_Get_AD_Description(ByVal SystemName As String) As String
 
-        Dim Result As String = ""
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim AD_Description As String = ""
         Dim SQL_DataReader As SqlDataReader
@@ -1112,9 +1095,8 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
         Catch ex As Exception
             AD_Description = ""
         End Try
-        Result = AD_Description
 
-        Return Result
+        Return AD_Description
 
     End Function
 
@@ -1559,7 +1541,7 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
 
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim SQL As String
-        Dim TasksAction_Items_ID As String = "0"
+        Dim Tasks_ID As String = "0"
 
         'Replace all single quotes
         If IsNothing(TaskName) = False Then TaskName = TaskName.Replace("'", "´")
@@ -1583,15 +1565,15 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
             SQL_Command.CommandText = "SELECT Tasks_ID FROM [Tasks] WHERE Name='" & TaskName & "'"
             SQL_DataReader = SQL_Command.ExecuteReader()
             While SQL_DataReader.Read
-                TasksAction_Items_ID = CStr(SQL_DataReader(0))
+                Tasks_ID = CStr(SQL_DataReader(0))
             End While
             SQL_DataReader.Close()
 
-            Return TasksAction_Items_ID
+            Return Tasks_ID
 
         Catch ex As Exception
-            TasksAction_Items_ID = CInt(-1)
-            Return TasksAction_Items_ID
+            Tasks_ID = "-1"
+            Return Tasks_ID
         End Try
 
 
@@ -1600,8 +1582,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
 
     Public Function DB_Systems_TaskActions(ByVal Systems_ID As Integer, ByVal Task_ID As Integer, ByVal TaskAction As TasksAction_Structure_Type) As Boolean
 
-        Dim Result As Boolean = True
-        DB_Systems_TaskActions = False
         Dim SQL_Command As SqlCommand = SQL_Connection.CreateCommand
         Dim SQL As String
         If IsNothing(TaskAction.TaskName) = False Then TaskAction.TaskName = TaskAction.TaskName.Replace("'", "´")
@@ -1867,7 +1847,6 @@ ByVal ValidFrom As Date, ByVal ValidTo As Date) As Integer
     ByVal sValue As String, ByVal sInifile As String) As Boolean
 
 
-        Dim Result As Boolean
         Put_Ini = False
         Dim retry As Integer = 0
         Dim retrycount As Integer = 0

@@ -103,7 +103,7 @@ Public Class INV_SW
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)
                 Response.Write("Doing Deactivate SQL " + Now.ToString() + vbCrLf)
-                DB_Deatcivate_all_Software(System_ID)
+                DB_Deactivate_All_Software(System_ID)
                 Response.Write("Done Deactivets SQL " + Now.ToString() + vbCrLf)
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)
