@@ -15,10 +15,8 @@ Public Class Certificates
 #Region "Module Variables"
 
     Dim SQL_Connection As New SqlConnection
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths. Are you missing a 'Return' statement?
     Dim SQL_Transaction As SqlTransaction
     Dim DB_OK As Boolean
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths. Are you missing a 'Return' statement?
 
     Dim Deploy_Share As String = "C:\SOLMEREN-Deploy$"
 
@@ -102,12 +100,8 @@ Public Class Certificates
         ClientReq.CertificateExtensions.Add(New X509EnhancedKeyUsageExtension(oidCollection, True))
 
         Dim SANBuilder As SubjectAlternativeNameBuilder
-        Dim RandomNumber As Single
         Dim SerialNumber(20) As Byte
         Dim MachineName As String
-
-
-        RandomNumber = Rnd()
 
         Using RNG As RandomNumberGenerator = RandomNumberGenerator.Create()
             RNG.GetBytes(SerialNumber)
@@ -127,7 +121,7 @@ Public Class Certificates
         SANBuilder.AddDnsName(X500MachineName.Replace("CN=", "").Replace(",DC=", "."))
 
         'SOLMEREN-Deploy Server alias
-        If SSL And Environment.MachineName.ToUpper <> "solmeren-dp".ToUpper Then
+        If SSL And Environment.MachineName.ToUpper <> "SOLMEREN-DP" Then
             SANBuilder.AddDnsName("solmeren-dp")
 
             Dim DOMAIN = X500MachineName.Substring(X500MachineName.IndexOf(",DC="))
@@ -180,7 +174,7 @@ Public Class Certificates
 
 
         Dim Result As Boolean = True
-        Dim Server_Cert As HttpClientCertificate
+        Dim Client_Cert As HttpClientCertificate
 
         Reason = "OK"
 
@@ -189,29 +183,29 @@ Public Class Certificates
             Result = False
         Else
 
-            Server_Cert = Request.ClientCertificate
+            Client_Cert = Request.ClientCertificate
 
-            If Not Server_Cert.IsPresent Then
+            If Not Client_Cert.IsPresent Then
                 Reason = "403.7 - Client certificate required"
                 Result = False
             Else
 
-                If Server_Cert.Issuer <> "CN=SOLMEREN-Deploy Root" Then
+                If Client_Cert.Issuer <> "CN=SOLMEREN-Deploy Root" Then
                     Reason = "403.16 - Client certificate Is untrusted Or invalid"
                     Result = False
                 Else
 
-                    If Not Server_Cert.IsValid Then
+                    If Not Client_Cert.IsValid Then
                         Reason = "403.16 - Client certificate Is untrusted Or invalid"
                         Result = False
                     Else
-                        If Server_Cert.ValidFrom > Now Then
+                        If Client_Cert.ValidFrom > Now Then
                             Reason = "403.17 - Client certificate is not yet valid"
                             Result = False
-                        ElseIf Server_Cert.ValidUntil < Now Then
+                        ElseIf Client_Cert.ValidUntil < Now Then
                             Reason = "403.17 - Client certificate has expired"
                             Result = False
-                        ElseIf Not Server_Cert.Subject.Replace(" ", "").ToUpper.EndsWith("CN=" & SystemName.ToUpper) And Not Server_Cert.Subject.Replace(" ", "").ToUpper.StartsWith("CN=" & SystemName.ToUpper & ",") Then
+                        ElseIf Not Client_Cert.Subject.Replace(" ", "").ToUpper.EndsWith("CN=" & SystemName.ToUpper) And Not Client_Cert.Subject.Replace(" ", "").ToUpper.StartsWith("CN=" & SystemName.ToUpper & ",") Then
                             Reason = "403 - Client certificate no match for systemname"
                             Result = False
                         End If

@@ -51,17 +51,13 @@ Err_DecryptTripleDES:
             Dim l_sbKey As New StringBuilder
             Dim l_iR As Integer
             Dim l_iIndex As Integer
-            Dim strReturn, strIn As String
 
             For l_iR = 1 To v_strKey.Length
                 l_iIndex = v_strKey.Length - l_iR + 1
                 l_sbKey.Append(Mid(v_strKey, l_iIndex, 1))
             Next l_iR
 
-            strIn = l_sbKey.ToString
-            strReturn = l_sbKey.ToString
-
-            Return strReturn
+            Return l_sbKey.ToString
 
         End Function
 
