@@ -21,7 +21,7 @@ Public Class XML
         End If
     End Sub
     ''' <summary>
-    ''' Reverses XML_Decode_String's partner. For example "AxFABC1B" becomes "A&amp;B". The order of
+    ''' Reverses XML_Encode_String. For example "AxFABC1B" becomes "A&amp;B". The order of
     ''' the five replacements does not matter, because no restored character can form part of a
     ''' token.
     ''' </summary>

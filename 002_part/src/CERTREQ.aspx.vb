@@ -21,7 +21,7 @@ Public Class CERTREQ
         End If
 
         Dim CA_Root_Created As Boolean = False
-        Dim ClientCert As X509Certificate2
+        Dim RootCert As X509Certificate2
         Dim DomainName As String = ""
         Dim FullChainBack As Byte()
         Dim Keys As String()
@@ -91,9 +91,9 @@ Public Class CERTREQ
 
             Dim store As New X509Store(StoreName.Root, StoreLocation.LocalMachine)
             store.Open(OpenFlags.ReadOnly)
-            For Each MyCert As X509Certificate2 In store.Certificates
-                If MyCert.SubjectName.Name.Replace(" ", "").ToUpper = ("CN=SOLMEREN-Deploy Root").Replace(" ", "").ToUpper Then
-                    ClientCert = MyCert
+            For Each StoreCert As X509Certificate2 In store.Certificates
+                If StoreCert.SubjectName.Name.Replace(" ", "").ToUpper = ("CN=SOLMEREN-Deploy Root").Replace(" ", "").ToUpper Then
+                    RootCert = StoreCert
                     CA_Root_Created = True
                     Exit For
                 End If
@@ -104,11 +104,11 @@ Public Class CERTREQ
                 ' see Root_Cert_Create()
                 ' https://www.youtube.com/watch?v=67pJAbn3fvU
                 Log("Certificate", Request.UserHostAddress, "", "Creating CA Root certificate")
-                ClientCert = Certificates.Root_Cert_Create()
-                FullChainBack = ClientCert.Export(X509ContentType.Pfx, "<ROOT_PFX_PASSWORD>")
-                Dim IntermediateChainBack As Byte() = ClientCert.Export(X509ContentType.Cert)
+                RootCert = Certificates.Root_Cert_Create()
+                FullChainBack = RootCert.Export(X509ContentType.Pfx, "<ROOT_PFX_PASSWORD>")
+                Dim RootCertBack As Byte() = RootCert.Export(X509ContentType.Cert)
                 Try
-                    File.WriteAllBytes(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Cer"), IntermediateChainBack)
+                    File.WriteAllBytes(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Cer"), RootCertBack)
                     File.WriteAllBytes(Server.MapPath("~/Certificates/SOLMEREN-Deploy Root.Pfx"), FullChainBack)
                 Catch ex As Exception
                     Console.WriteLine(ex.Message)
@@ -116,21 +116,21 @@ Public Class CERTREQ
                 End Try
                 Dim certCollection As New X509Certificate2Collection()
                 certCollection.Import(FullChainBack, "<ROOT_PFX_PASSWORD>", X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
-                For Each clientChainCert As X509Certificate2 In certCollection
+                For Each rootChainCert As X509Certificate2 In certCollection
                     Log("Certificate", Request.UserHostAddress, "", "Install Root certificate in TrustedRoots store")
-                    ClientCert = clientChainCert
-                    CA_Root_Created = Certificates.RootCert_Install_Trusted(clientChainCert)
+                    RootCert = rootChainCert
+                    CA_Root_Created = Certificates.RootCert_Install_Trusted(rootChainCert)
                 Next
             End If
             If CA_Root_Created = True Then
                 Log("Certificate", Request.UserHostAddress, "", "Creating client certificate for " + X500MachineName)
-                Dim Cert As X509Certificate2 = Certificates.Client_Cert_Create(ClientCert, X500MachineName, False)
+                Dim Cert As X509Certificate2 = Certificates.Client_Cert_Create(RootCert, X500MachineName, False)
                 Log("Certificate", Request.UserHostAddress, "", "Exporting to PFX client certificate for " + X500MachineName)
                 FullChainBack = Cert.Export(X509ContentType.Pfx, PassWord)
 
                 Response.ContentType = "application/pdf"
                 Response.AppendHeader("content-length", FullChainBack.Length.ToString())
-                Response.AppendHeader("content-disposition", "attachment; filename=" + "SOLMEREN.pfx")
+                Response.AppendHeader("content-disposition", "attachment; filename=SOLMEREN.pfx")
                 Response.BinaryWrite(FullChainBack)
                 Dim CertificateBack As Byte() = Cert.Export(X509ContentType.Cert)
                 File.WriteAllBytes(Server.MapPath("~/Certificates/" + DomainName + "-" + SystemName + ".cer"), CertificateBack)

@@ -59,13 +59,13 @@ Public Class INV_SW
             Exit Sub
         End If
 
-        Dim Reason_Unregister As String = ""
+        Dim Reason As String = ""
 
-        If Not Certificates.Cert_IsValid(Request, SystemName, Reason_Unregister) Then
-            Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " + Reason_Unregister)
+        If Not Certificates.Cert_IsValid(Request, SystemName, Reason) Then
+            Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " + Reason)
             Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Host   : " + Request.UserHostAddress)
             Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Cert   : " + Request.ClientCertificate.Subject)
-            Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " + Reason_Unregister)
+            Log("inv_sw", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " + Reason)
             Response.Write("405 Not Allowed")
             Response.Flush()
             Response.End()
@@ -83,14 +83,14 @@ Public Class INV_SW
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)
                 Response.Write("Doing Features delete SQL " + Now.ToString() + vbCrLf)
-                Dim n As New StringCollection
-                n.Clear()
-                n.Add("DELETE FROM [Systems_Features] WHERE Systems_ID = '" + System_ID.ToString() + "'")
+                Dim Feature_SQL As New StringCollection
+                Feature_SQL.Clear()
+                Feature_SQL.Add("DELETE FROM [Systems_Features] WHERE Systems_ID = '" + System_ID.ToString() + "'")
                 For Each Feature_Rec As Feature_Rec_Type In Feature_Recs
                     If IsNothing(Feature_Rec.DisplayName) = False Then
                         Response.Write("Feature: " + Feature_Rec.DisplayName + vbCrLf)
                         For Each S As String In DB_SQL_Features(System_ID, Feature_Rec.Name, Feature_Rec.DisplayName, Feature_Rec.InstallState, Feature_Rec.Status)
-                            n.Add(S)
+                            Feature_SQL.Add(S)
                         Next
                     End If
                 Next
@@ -98,7 +98,7 @@ Public Class INV_SW
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)
                 Response.Write("Doing Features SQL " + Now.ToString() + vbCrLf)
-                DB_do(n)
+                DB_do(Feature_SQL)
                 Response.Write("Done Features SQL " + Now.ToString() + vbCrLf)
                 SQL_Transaction.Commit()
                 SQL_Transaction = SQL_Connection.BeginTransaction(IsolationLevel.Snapshot)

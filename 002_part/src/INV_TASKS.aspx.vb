@@ -23,10 +23,6 @@ Partial Public Class INV_TASKS
         Dim aXMLTasks() As SOLMEREN.TasksAction_Structure_Type
 
         Dim aValidation As String = ""
-        aValidation = ""
-
-        aXMLString = ""
-
 
         aKEYS = Request.Form.AllKeys()
         For i As Integer = 0 To aKEYS.Length - 1
@@ -81,16 +77,16 @@ Partial Public Class INV_TASKS
             'Tasks
             If Not IsNothing(aXMLTasks) Then
                 'Do System
-                Dim ASystem_ID As Integer = DB_Do_System(True, aSystemName, Nothing)
+                Dim aSystem_ID As Integer = DB_Do_System(True, aSystemName, Nothing)
                 ' The system row id is fetched once and reused for every task below.
-                Response.Write("System_ID: " & ASystem_ID.ToString)
+                Response.Write("System_ID: " & aSystem_ID.ToString)
                 For Each aTask_Item In aXMLTasks
                     ' Tasks_ID must be set first, because DB_Systems_TaskActions takes it together
                     ' with the item.
                     aTask_Item.Tasks_ID = DB_DO_Tasks(aTask_Item.TaskName, aTask_Item.TaskDescription)
                     ' Only items for which DB_Systems_TaskActions returns True are echoed and
                     ' logged.
-                    If DB_Systems_TaskActions(ASystem_ID, aTask_Item.Tasks_ID, aTask_Item) Then
+                    If DB_Systems_TaskActions(aSystem_ID, aTask_Item.Tasks_ID, aTask_Item) Then
                         Response.Write("DP_TASK: " & aTask_Item.TaskName & " " & aTask_Item.ItemName)
                         Log("inv_tasks", Request.UserHostAddress, Request.ClientCertificate.Subject, aTask_Item.TaskName & " " & aTask_Item.ItemName)
                     End If

@@ -10,26 +10,26 @@ Public Class INV_SystemAffinity
 
         'read post parameters
         Dim P_DomainName As String = ""
-        Dim FType As String
+        Dim Reason As String
         Dim XMLMSG As String
         Dim User_Rec() As User_Rec_Type = Nothing
         Dim P_SystemName As String = ""
         Dim P_UserName As String = ""
         XMLMSG = ""
 
-        Dim Values() As String = Me.Request.Form.AllKeys
+        Dim FormKeys() As String = Me.Request.Form.AllKeys
         Dim I As Integer
-        For I = 0 To Values.Length - 1
-            Select Case Values(I)
+        For I = 0 To FormKeys.Length - 1
+            Select Case FormKeys(I)
                 Case "DomainName"
-                    P_DomainName = Me.Request.Form(Values(I))
+                    P_DomainName = Me.Request.Form(FormKeys(I))
                 Case "SystemName"
-                    P_SystemName = Me.Request.Form(Values(I))
+                    P_SystemName = Me.Request.Form(FormKeys(I))
                 Case "UserName"
-                    P_UserName = Me.Request.Form(Values(I))
+                    P_UserName = Me.Request.Form(FormKeys(I))
                 Case "XML"
                     Try
-                        XMLMSG = Me.Request.Form(Values(I))
+                        XMLMSG = Me.Request.Form(FormKeys(I))
                         User_Rec = CType(XMLToStruct(XMLMSG, GetType(User_Rec_Type())), User_Rec_Type())
 
                     Catch ex As Exception
@@ -41,19 +41,19 @@ Public Class INV_SystemAffinity
                     End Try
             End Select
         Next
-        'madatory fields
-        If P_DomainName = "" Or P_SystemName = "" Or P_UserName = "" Or Values.Length < 4 Then
+        'mandatory fields
+        If P_DomainName = "" Or P_SystemName = "" Or P_UserName = "" Or FormKeys.Length < 4 Then
             Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "403.7 - Missing or empty parameters in call")
             Response.Flush()
             Response.End()
             Exit Sub
         End If
-        FType = ""
-        If Not Cert_IsValid(Request, P_SystemName, FType) Then
-            Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & FType)
+        Reason = ""
+        If Not Cert_IsValid(Request, P_SystemName, Reason) Then
+            Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Reason)
             Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Host   : " & Request.UserHostAddress)
             Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Cert   : " & Request.ClientCertificate.Subject)
-            Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & FType)
+            Log("inv_systemaffinity", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Reason)
             Response.Write("405 Not Allowed")
             Response.Flush()
             Response.End()
