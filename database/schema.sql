@@ -1,5 +1,5 @@
 -- Inventory database of SOLMEREN-Deploy (SQL Server, T-SQL): every table and column that the SQL
--- of 001_part/src/SOLMEREN.vb and the pages names. Identity keys where the code reads them back.
+-- of site/SOLMEREN.vb and the pages names. Identity keys where the code reads them back.
 
 CREATE TABLE Purchases (
     Purchases_ID INT IDENTITY(1,1) PRIMARY KEY,
