@@ -109,7 +109,7 @@ Public Class _Default
         '###############################################################################
 
         '###############################################################################
-        'LOGING
+        'LOGGING
         '###############################################################################
         'Calculate stats (by the moment, logging is only at day level
         Dim logDir As New System.IO.DirectoryInfo(Me.Server.MapPath("~") & "log")
