@@ -65,12 +65,12 @@ Partial Public Class INV_WSUS
             Exit Sub
         End If
         ' Check the certificate
-        Dim Notallowed As String = ""
-        If Certificates.Cert_IsValid(Request, SystemName, Notallowed) = False Then
-            Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Notallowed)
+        Dim Reason As String = ""
+        If Certificates.Cert_IsValid(Request, SystemName, Reason) = False Then
+            Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Reason)
             Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Host   : " & Request.UserHostAddress)
             Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Cert   : " & Request.ClientCertificate.Subject)
-            Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Notallowed)
+            Log("inv_wu", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Reason)
             Response.Write("405 Not Allowed")
             Response.Flush()
             Response.End()

@@ -19,7 +19,7 @@ Partial Public Class LatestNewsUTC
         Dim FormKeys As String()
         ' This starts at DateTime.MinValue, so any file time found replaces it.
         Dim LatestMod As DateTime
-        Dim Notallowed As String
+        Dim Reason As String
         Dim SystemName As String = ""
         Dim TheUserName As String = ""
 
@@ -46,12 +46,12 @@ Partial Public Class LatestNewsUTC
 
         ' The system name is ok
         ' Check the client certificate
-        Notallowed = ""
-        If Certificates.Cert_IsValid(Request, SystemName, Notallowed) = False Then
-            Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Notallowed)
+        Reason = ""
+        If Certificates.Cert_IsValid(Request, SystemName, Reason) = False Then
+            Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Reason)
             Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Host   : " & Request.UserHostAddress)
             Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Cert   : " & Request.ClientCertificate.Subject)
-            Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Notallowed)
+            Log("latestnewsutc", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Reason)
             Response.Write("405 Not allowed")
             Response.Flush()
             Response.End()
@@ -81,7 +81,7 @@ Partial Public Class LatestNewsUTC
 
                 ' The prefix test ignores case. Only files whose names start with User_ count;
                 ' other status files do not move the time.
-                If UserINIFile.Name.ToUpper.StartsWith("User_".ToUpper) Then
+                If UserINIFile.Name.ToUpper.StartsWith("USER_") Then
                     LastMod = File.GetLastWriteTimeUtc(UserINIFile.FullName)
                     If LastMod > LatestMod Then LatestMod = LastMod
                 End If

@@ -70,14 +70,14 @@ Partial Public Class WritePrivateProfileString
             Response.End()
             Exit Sub
         End If
-        Dim Notallowed As String = ""
+        Dim Reason As String = ""
         ' The certificate is checked against the posted SystemName, which the folder check below
         ' then uses.
-        If Certificates.Cert_IsValid(Request, SystemName, Notallowed) = False Then
-            Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Notallowed)
+        If Certificates.Cert_IsValid(Request, SystemName, Reason) = False Then
+            Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Because: " & Reason)
             Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Host   : " & Request.UserHostAddress)
             Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Invalid client certificate Cert   : " & Request.ClientCertificate.Subject)
-            Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Notallowed)
+            Log("writeprivateprofilestring", Request.UserHostAddress, Request.ClientCertificate.Subject, "Not allowed " & Reason)
             Response.Write("405 Not Allowed")
             Response.Flush()
             Response.End()
